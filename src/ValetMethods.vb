@@ -602,10 +602,12 @@ Public Module ValetMethods
                 End If
 
                 ' Records with fewer fields than the header are skipped and not counted; fields
-                ' past Cmax are dropped.
+                ' past Cmax are dropped. A short last record also shrinks Rmax to the rows kept.
                 If Reca.Count - 1 < Cmax Then
 
                     FoundShortRecord = True
+
+                    If FR.EndOfStream Then Rmax = R
 
                     Continue Do
 
