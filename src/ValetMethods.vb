@@ -155,7 +155,9 @@ Public Module ValetMethods
 
                 R = -1
 
-                Via = FR.ReadLine().TrimEnd()
+                ' Only spaces are trimmed from lines, so an empty last field of a tab-separated line
+                ' stays.
+                Via = FR.ReadLine().TrimEnd(" "c)
 
                 If String.IsNullOrEmpty(Via) Then Return Nothing
 
@@ -171,7 +173,7 @@ Public Module ValetMethods
                 ' sampling. R ends as the last sampled index, or -1 when none.
                 For sampleNr = 1 To VLT_SAMPLE_RECS
 
-                    Via = FR.ReadLine().TrimEnd()
+                    Via = FR.ReadLine().TrimEnd(" "c)
 
                     If String.IsNullOrEmpty(Via) Then Exit For
 
@@ -497,7 +499,7 @@ Public Module ValetMethods
             ret.Params.ColsParams(0).ColAllowDownwardReplication = True
 
             ' Direct uploads load every row, while shared sources are capped at VLT_RMAX_MAX. Rmax
-            ' is passed by reference and may shrink when short records are skipped.
+            ' is passed by reference and shrinks to the cap, or when short records are skipped.
             ret.Values = VLTSetValetValues(FinalFileName, CC, Rmax, ColsSeparator, IsQualifiers, Not IsSharedSource, ret.Encoding)
 
             If ret.Params.Rmax > Rmax Then _
@@ -569,6 +571,7 @@ Public Module ValetMethods
         Else
 
             RmaxImported = Math.Min(Rmax, VLT_RMAX_MAX)
+            Rmax = RmaxImported
 
         End If
 
@@ -593,7 +596,7 @@ Public Module ValetMethods
 
             Do While Not FR.EndOfStream
 
-                Via = FR.ReadLine().TrimEnd()
+                Via = FR.ReadLine().TrimEnd(" "c)
 
                 If HasTextQualifier Then
                     Reca = SplitEvenWithQualifiers(Via, ColsSeparator)
@@ -650,8 +653,8 @@ Public Module ValetMethods
     End Function
 
     Public Function SplitEvenWithQualifiers(expression As String, delimiter As String) As String()
-        ' A line without the delimiter yields Nothing, not a one-field array.
-        If Not expression.Contains(delimiter) Then Return Nothing
+        ' A line without the delimiter yields one field.
+        If Not expression.Contains(delimiter) Then Return BoardUtilities.Utils.SplitCSVQuoted(expression, CChar(delimiter))
         If Not expression.Contains(VLT_TEXT_QUALIFIER) Then Return expression.Split(delimiter)
         Return BoardUtilities.Utils.SplitCSVQuoted(expression, CChar(delimiter))
     End Function
@@ -671,9 +674,9 @@ Public Module ValetMethods
 
         Using ValueFriendlyReader As New BoardSharedStructures.BoardEncodedStreamReader(SourceFileName, Encoding)
 
-            Using ValueWriter As New StreamWriter(File.OpenWrite(FinalFileName), New System.Text.UTF8Encoding(False))
+            Using ValueWriter As New StreamWriter(File.Create(FinalFileName), New System.Text.UTF8Encoding(False))
 
-                Vi = ValueFriendlyReader.ReadLine().TrimEnd()
+                Vi = ValueFriendlyReader.ReadLine().TrimEnd(" "c)
 
                 If String.IsNullOrEmpty(Vi) Then Return
 
@@ -687,7 +690,7 @@ Public Module ValetMethods
 
                     RecordCounter = RecordCounter + 1
 
-                    Vi = ValueFriendlyReader.ReadLine().TrimEnd
+                    Vi = ValueFriendlyReader.ReadLine().TrimEnd(" "c)
                     Vi = RecordCounter.ToString(VLT_FLAT_REC_ID_FORMAT).Insert(0, VLT_FLAT_REC_ID_PREFIX) & ColsSeparator & Vi & ColsSeparator & "1"
 
                     ValueWriter.WriteLine(Vi)
@@ -715,7 +718,7 @@ Public Module ValetMethods
 
         Using fr As New BoardSharedStructures.BoardEncodedStreamReader(FileName, Encoding)
 
-            Using fw As New StreamWriter(File.OpenWrite(FileName & "~"), New System.Text.UTF8Encoding(False))
+            Using fw As New StreamWriter(File.Create(FileName & "~"), New System.Text.UTF8Encoding(False))
 
                 V = fr.ReadLine().TrimEnd()
 
@@ -796,7 +799,7 @@ Public Module ValetMethods
 
             For ir = 0 To ValidFieldCount
 
-                ValidFieldName(ir) = SSver.GetText(0, ir)
+                ValidFieldName(ir) = SS.Sheets(0).GetText(0, ir)
 
             Next
 
@@ -848,7 +851,8 @@ Public Module ValetMethods
 
                 ' The new first column holds the sheet name on each data row. Sheet 0's header
                 ' cell there gets the workbook name without extension. Later sheets drop their
-                ' header row, so the merged text has one header.
+                ' header row, or in flat mode their header line when appended, so the merged text
+                ' has one header.
                 SSver.Columns.Add(0, 1)
 
                 If sheetIndex = 0 Then SSver.SetText(0, 0, fiExcel.Name.Replace(fiExcel.Extension, String.Empty))
@@ -859,7 +863,7 @@ Public Module ValetMethods
 
                 Next
 
-                If sheetIndex > 0 Then _
+                If sheetIndex > 0 AndAlso Not FlatMode Then _
                     SSver.Rows.Remove(0, 1)
 
                 SSver.ColumnCount = SSver.NonEmptyColumnCount
@@ -880,11 +884,17 @@ Public Module ValetMethods
 
                 If File.Exists(TempFileName(sheetIndex)) Then
 
-                    File.AppendAllText(FinalFileName, File.ReadAllText(TempFileName(sheetIndex)), System.Text.Encoding.Default)
+                    Dim PartText As String = File.ReadAllText(TempFileName(sheetIndex))
+                    If FlatMode AndAlso sheetIndex > 0 Then PartText = PartText.Substring(PartText.IndexOf(vbLf) + 1)
+                    File.AppendAllText(FinalFileName, PartText, New System.Text.UTF8Encoding(False))
+                    File.Delete(TempFileName(sheetIndex))
 
                 End If
 
             Next
+
+            ' Each flat part numbers its records from 1, so the merged records are numbered again.
+            If FlatMode Then ValetTXTtoCSVfileFlatIncrementalMode(FinalFileName, 0, "utf-8")
 
             Return w
 

@@ -12,19 +12,16 @@ Public Class FpSpread
     End Sub
 
     ''' <summary>
-    ''' Reads every sheet of an .xls or .xlsx workbook: the first into the sheet already in Sheets,
-    ''' each further one into a new SheetView, each named after its sheet. Throws on a file it
-    ''' can't read.
+    ''' Replaces the sheets in Sheets with a new SheetView for each sheet of an .xls or .xlsx
+    ''' workbook, named after it. Throws on a file it can't read.
     ''' </summary>
     Public Function OpenExcel(ByVal fileName As String) As Boolean
         System.Text.Encoding.RegisterProvider(System.Text.CodePagesEncodingProvider.Instance)
         Using stream = IO.File.OpenRead(fileName), reader = ExcelDataReader.ExcelReaderFactory.CreateReader(stream)
-            Dim sheetNr As Integer = 0
+            Sheets.Clear()
             Do
-                If sheetNr = Sheets.Count Then Sheets.Add(New SheetView)
-                Dim sheet As SheetView = Sheets(sheetNr)
-                sheet.Cells.Clear()
-                sheet.SheetName = reader.Name
+                Dim sheet As New SheetView With {.SheetName = reader.Name}
+                Sheets.Add(sheet)
                 Do While reader.Read()
                     Dim row As New List(Of Object)
                     For c = 0 To reader.FieldCount - 1
@@ -34,7 +31,6 @@ Public Class FpSpread
                 Loop
                 sheet.RowCount = sheet.Cells.Count
                 sheet.ColumnCount = reader.FieldCount
-                sheetNr += 1
             Loop While reader.NextResult()
         End Using
         Return True

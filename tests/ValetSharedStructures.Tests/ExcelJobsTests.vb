@@ -54,6 +54,13 @@ Public Class ExcelJobsTests
 
         Assert.Equal({"Regions" & vbTab & "Name" & vbTab & "Qty", "North" & vbTab & "a" & vbTab & "1", "North" & vbTab & "b" & vbTab & "2", "South" & vbTab & "c" & vbTab & "3"},
                      File.ReadAllLines(target))
+
+        ' In flat mode the records are numbered through all merged sheets.
+        Assert.NotNull(ValetXLStoCSVfile(book, target, True))
+        Assert.Equal({"REC_ID" & vbTab & "Regions" & vbTab & "Name" & vbTab & "Qty" & vbTab & "ID_Counter",
+                      "ID 0000000001" & vbTab & "North" & vbTab & "a" & vbTab & "1" & vbTab & "1",
+                      "ID 0000000002" & vbTab & "North" & vbTab & "b" & vbTab & "2" & vbTab & "1",
+                      "ID 0000000003" & vbTab & "South" & vbTab & "c" & vbTab & "3" & vbTab & "1"}, File.ReadAllLines(target))
     End Sub
 
     <Fact>

@@ -68,14 +68,28 @@ Public Class TextJobsTests
 
     <Fact>
     Public Sub SetValetReadsQuotedCommaFiles()
-        Dim fileName = WriteTemp("quoted.csv", "Name,Note" & vbLf & """Smith, J"",x" & vbLf & "Doe,""say """"hi""""""" & vbLf)
+        ' A row without the separator and a blank last line are skipped.
+        Dim fileName = WriteTemp("quoted.csv", "Name,Note" & vbLf & """Smith, J"",x" & vbLf & "lonely" & vbLf & "Doe,""say """"hi""""""" & vbLf & vbLf)
 
         Dim valet = SetValet(fileName, False, Nothing)
 
         Assert.Equal(",", valet.ColsSeparator)
         Assert.True(valet.HasTextQualifier)
-        Assert.Equal({"Smith, J", "Doe"}, valet.Values(0))
-        Assert.Equal({"x", "say ""hi"""}, valet.Values(1))
+        Assert.Equal(1, valet.Params.Rmax)
+        Assert.Equal({"Smith, J", "Doe", Nothing, Nothing}, valet.Values(0))
+        Assert.Equal({"x", "say ""hi""", Nothing, Nothing}, valet.Values(1))
+    End Sub
+
+    <Fact>
+    Public Sub SetValetReadsOneColumnAndEmptyLastFields()
+        Dim valet = SetValet(WriteTemp("one.txt", "Name" & vbLf & "a" & vbLf & "b" & vbLf), False, Nothing)
+        Assert.Equal("Name", valet.Params.ColsParams(0).BoardName)
+        Assert.Equal({"a", "b"}, valet.Values(0))
+
+        valet = SetValet(WriteTemp("tabs.txt", "Name" & vbTab & "Note" & vbLf & "a" & vbTab & vbLf & "b" & vbTab & vbLf), False, Nothing)
+        Assert.Equal(1, valet.Params.Rmax)
+        Assert.Equal({"a", "b"}, valet.Values(0))
+        Assert.False(valet.Params.ColsParams(0).ColSeemsNumeric)
     End Sub
 
     <Fact>
@@ -100,6 +114,7 @@ Public Class TextJobsTests
 
         Dim sharedValet = SetValet(fileName, True, sample)
         Assert.Equal(VLT_RMAX_MAX + 1, sharedValet.Values(0).Length)
+        Assert.Equal(VLT_RMAX_MAX, sharedValet.Params.Rmax)
     End Sub
 
     <Fact>
@@ -124,7 +139,7 @@ Public Class TextJobsTests
     Public Sub SplitKeepsQuotedSeparators()
         Assert.Equal({"x", "a;b", "c"}, SplitEvenWithQualifiers("x;""a;b"";c", ";"))
         Assert.Equal({"x", "y"}, SplitEvenWithQualifiers("x;y", ";"))
-        Assert.Null(SplitEvenWithQualifiers("no separator", ";"))
+        Assert.Equal({"no separator"}, SplitEvenWithQualifiers("no separator", ";"))
     End Sub
 
     <Fact>
@@ -135,6 +150,11 @@ Public Class TextJobsTests
         ValetTXTtoCSVfileFlatMode(source, target, "windows-1252")
 
         Assert.Equal({"REC_ID;Année;Value;ID_Counter", "ID 0000000001;x;1;1", "ID 0000000002;y;2;1"}, File.ReadAllLines(target))
+
+        ' A shorter result replaces the whole file, and an empty last field stays in its column.
+        File.WriteAllText(source, "A" & vbTab & "B" & vbLf & "x" & vbTab & vbLf)
+        ValetTXTtoCSVfileFlatMode(source, target, "utf-8")
+        Assert.Equal({"REC_ID" & vbTab & "A" & vbTab & "B" & vbTab & "ID_Counter", "ID 0000000001" & vbTab & "x" & vbTab & vbTab & "1"}, File.ReadAllLines(target))
     End Sub
 
     <Fact>
