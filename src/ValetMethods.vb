@@ -141,8 +141,7 @@ Public Module ValetMethods
         Dim Via As String
         Dim IsQualifiers As Boolean
         Dim SampleValues0 As New Dictionary(Of Integer, String())
-        Dim Quote = Chr(34)
-        Dim ColsSeparator As String = Chr(9)
+        Dim ColsSeparator As String = vbTab
         IsQualifiers = False
         Dim ret As TYPES_VLT.ValetClass
 
@@ -181,7 +180,7 @@ Public Module ValetMethods
 
                     ' One quote in any sampled row makes every row go through qualifier-aware
                     ' splitting when values are loaded.
-                    If Not IsQualifiers AndAlso Via.Contains(Quote) Then _
+                    If Not IsQualifiers AndAlso Via.Contains(VLT_TEXT_QUALIFIER) Then _
                         IsQualifiers = True
 
                     SampleValues0(R) = SplitEvenWithQualifiers(Via, ColsSeparator)
@@ -668,7 +667,7 @@ Public Module ValetMethods
     ''' </summary>
     Public Sub ValetTXTtoCSVfileFlatMode(ByVal SourceFileName As String, ByVal FinalFileName As String, ByVal Encoding As String)
 
-        Dim ColsSeparator As String = Chr(9)
+        Dim ColsSeparator As String = vbTab
         Dim Vi As String
         Dim RecordCounter As Integer = 0
 
