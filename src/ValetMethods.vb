@@ -710,8 +710,7 @@ Public Module ValetMethods
     ''' </summary>
     Public Sub ValetTXTtoCSVfileFlatIncrementalMode(ByVal FileName As String, ByVal CurrentItemNr As Integer, ByVal Encoding As String)
 
-        Dim ColsSeparator As String = Chr(9)
-        Dim V, IdS, FieldsS As String
+        Dim V, FieldsS As String
         Dim RecordCounter As Integer = CurrentItemNr
         Dim Finfo As FileInfo
 
@@ -730,7 +729,6 @@ Public Module ValetMethods
                     RecordCounter = RecordCounter + 1
 
                     V = fr.ReadLine().TrimEnd
-                    IdS = V.Substring(0, VLT_FLAT_REC_ID_LENGTH)
                     FieldsS = V.Substring(VLT_FLAT_REC_ID_LENGTH)
                     V = RecordCounter.ToString(VLT_FLAT_REC_ID_FORMAT).Insert(0, VLT_FLAT_REC_ID_PREFIX) & FieldsS
 
