@@ -765,7 +765,7 @@ Public Module ValetMethods
 
             Dim SS As New FpSpread
             Dim SSver As New SheetView
-            Dim w As SheetView
+            Dim FirstSheet As SheetView
 
             CType(SS, System.ComponentModel.ISupportInitialize).BeginInit()
             CType(SSver, System.ComponentModel.ISupportInitialize).BeginInit()
@@ -870,7 +870,7 @@ Public Module ValetMethods
                 TempFileName(sheetIndex) = Path.GetTempFileName()
                 SS_SaveTextFile(SSver, TempFileName(sheetIndex), FlatMode)
 
-                If sheetIndex = 0 Then w = SSver
+                If sheetIndex = 0 Then FirstSheet = SSver
 
             Next
 
@@ -893,7 +893,7 @@ Public Module ValetMethods
             ' Each flat part numbers its records from 1, so the merged records are numbered again.
             If FlatMode Then ValetTXTtoCSVfileFlatIncrementalMode(FinalFileName, 0, "utf-8")
 
-            Return w
+            Return FirstSheet
 
         Catch ex As Exception
 
@@ -909,14 +909,14 @@ Public Module ValetMethods
     ''' </summary>
     Public Sub SS_SaveTextFile(ByVal SS As SheetView, ByVal FileName As String, ByVal FlatMode As Boolean)
 
-        Dim fix As New IO.FileInfo(FileName)
+        Dim fiText As New IO.FileInfo(FileName)
         Dim ccMax As Integer
         Dim rrMax As Integer
         Dim cc As Integer
         Dim rr As Integer
         Dim V As Object
 
-        If fix.Exists Then fix.Delete()
+        If fiText.Exists Then fiText.Delete()
 
         ccMax = SS.NonEmptyColumnCount - 1
         rrMax = SS.NonEmptyRowCount - 1
